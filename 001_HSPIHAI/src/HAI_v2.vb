@@ -16,6 +16,7 @@ Partial Public Class HAI_v2
     Public isConnected As Boolean = False
     Public isZoneConfigLoaded As Boolean = False
     Public isPanelConfigLoaded As Boolean = False
+    Private zoneRepliesPending As Integer
 
     Public panelTime As Date
     Public panelDaylightSavings As Byte
@@ -129,6 +130,8 @@ Partial Public Class HAI_v2
 
     Public Sub RequestZoneStatus()
 
+        zoneRepliesPending = Main.colZones.Count
+        Me.isZoneConfigLoaded = (zoneRepliesPending = 0)
         ' Walks colZones by position, not by zone number, since the numbers can have gaps.
         For i = 0 To Main.colZones.Count - 1 Step 1
 
@@ -189,9 +192,9 @@ Partial Public Class HAI_v2
 
         Next i
 
-        ' Set whenever a reply is handled, so it turns True after the first answered zone, not
-        ' after all of them.
-        Me.isZoneConfigLoaded = True
+        ' Set once every zone requested by RequestZoneStatus has answered.
+        zoneRepliesPending -= 1
+        If zoneRepliesPending <= 0 Then Me.isZoneConfigLoaded = True
 
     End Sub
 
@@ -236,6 +239,15 @@ Partial Public Class HAI_v2
         Dim r As New HAI_Shared.clsOL2MsgRequestSystemStatus(HAC.Connection)
         HAC.Connection.Send(r, AddressOf HandleRequestSystemStatus)
 
+    End Sub
+
+    Private Sub HandleRequestSystemStatus(ByVal M As clsOmniLinkMessageQueueItem, ByVal B() As Byte, ByVal Timeout As Boolean)
+        'Called by the handler registered by the .Connection.Send() in .RequestSystemStatus()
+        Dim x As New clsOL2MsgSystemStatus(HAC.Connection, B)
+        Me.panelTime = New Date(2000 + x.Year, x.Month, x.Day, x.Hour, x.Minute, x.Second)
+        Me.panelDaylightSavings = x.DaylightSaving
+        Me.systemTime = Now
+        Util.Log("Panel time is: [" & Me.panelTime & "] " & Me.panelDaylightSavings, Util.LogType.LOG_TYPE_DEBUG)
     End Sub
 
     Public Sub AreaTester()
@@ -734,8 +746,8 @@ Partial Public Class HAI_v2
 
     End Sub
     ''' <summary>
-    ''' On a model match this handler returns early. GotControllerInfo at the end is raised only
-    ''' when the reply was not system information or named a different model.
+    ''' On a model match GotControllerInfo is raised with the controller's model and version
+    ''' and the handler returns; otherwise the connection is dropped.
     ''' </summary>
     Private Sub HandleIdentifyController(ByVal M As clsOmniLinkMessageQueueItem, ByVal B() As Byte, ByVal Timeout As Boolean)
         'Handles the response from our code in the previous Sub. How we respond to
@@ -747,6 +759,7 @@ Partial Public Class HAI_v2
                     HAC.CopySystemInformation(SI)
                     Util.Log("CONTROLLER IS: " & HAC.GetModelText() & " (" & HAC.GetVersionText() & ")", Util.LogType.LOG_TYPE_DEBUG)
                     SetOnLineStatus(True)
+                    RaiseEvent GotControllerInfo(HAC.GetModelText(), HAC.GetVersionText())
                     Return
                 End If
                 HAC.Connection.Disconnect()
@@ -760,6 +773,7 @@ Partial Public Class HAI_v2
                     HAC.CopySystemInformation(SI)
                     Util.Log("CONTROLLER IS: " & HAC.GetModelText() & " (" & HAC.GetVersionText() & ")", Util.LogType.LOG_TYPE_DEBUG)
                     SetOnLineStatus(True)
+                    RaiseEvent GotControllerInfo(HAC.GetModelText(), HAC.GetVersionText())
                     Return
                 End If
                 HAC.Connection.Disconnect()

@@ -368,6 +368,10 @@ Public Class HSPI
                 End If
             End If
 
+            ' With no panel configured, or one that can't be reached or refuses the key, nothing
+            ' will load: the reason is logged above and the plug-in goes on serving its page.
+            If objHAI.isConnected = False Then Return ""
+
             Log("Requesting Configuration info from HAI Panel...", LogType.LOG_TYPE_DEBUG)
             objHAI.ReadConfig()
             While objHAI.isPanelConfigLoaded = False
