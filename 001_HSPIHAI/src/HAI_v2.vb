@@ -1075,7 +1075,7 @@ Partial Public Class HAI_v2
         Util.hs.SaveINISetting("config", "mysql_dbPort", "3306", INIFILE)
         Util.hs.SaveINISetting("config", "mysql_dbUser", "hai", INIFILE)
         Util.hs.SaveINISetting("config", "mysql_dbPass", "hai", INIFILE)
-        Util.hs.SaveINISetting("config", "mysql_dbRoot", "root", INIFILE)
+        Util.hs.SaveINISetting("config", "mysql_dbRoot", Crypto.Encrypt("root", "CHANGE_ME_HASH_KEY"), INIFILE)
 
         Util.hs.SaveINISetting("config", "consoleOutput", "True", INIFILE)
         Util.hs.SaveINISetting("config", "hai_commandWait", "3000", INIFILE)

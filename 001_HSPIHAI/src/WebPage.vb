@@ -68,7 +68,7 @@ Public Class WebPage
             hs.SaveINISetting("config", "mysql_dbport", parts("tbmysql_dbport"), INIFILE)
         End If
         If parts("tbmysql_dbroot") IsNot Nothing Then
-            hs.SaveINISetting("config", "mysql_dbroot", Crypto.Encrypt(parts("tbmysql_dbroot"), "YOUR_DB_KEY_HERE"), INIFILE)
+            hs.SaveINISetting("config", "mysql_dbroot", Crypto.Encrypt(parts("tbmysql_dbroot"), "CHANGE_ME_HASH_KEY"), INIFILE)
         End If
 
         If parts("tbcommandWait") IsNot Nothing Then
