@@ -1,0 +1,61 @@
+''' <summary>
+''' Jobs 5 and 6: area control from HomeSeer, and the panel's changes shown on the devices.
+''' </summary>
+Public Class PanelTests
+
+    <Fact>
+    Public Sub AnAreaDevicesButtonsSendTheirCommandsToThePanel()
+        Using rig As New Rig()
+            rig.StartPlugIn()
+            Dim area1 As String = rig.Device("area1")(0)
+            Dim commands() As String = {"DisarmToOff", "ArmToDay", "ArmToNight", "ArmToAway", "ArmToVacation", "ArmToDayInstant", "ArmToNightDelayed"}
+            For value As Integer = 1 To 7
+                Dim mark As Integer = rig.Panel.LineCount
+                rig.HttpPost("devices/" & area1 & "?value=" & value)
+                rig.Panel.WaitFor("Command " & commands(value - 1) & " area 1", fromLine:=mark)
+            Next
+
+            Dim before As Integer = rig.Panel.LineCount
+            rig.HttpPost("devices/" & area1 & "?value=4")
+            rig.Panel.WaitFor("Command ArmToAway area 1", fromLine:=before)
+            rig.WaitForDevice("area1", 4, "Arm Away")
+            Assert.Equal("4", rig.Device("area1")(3))
+            rig.Panel.Send("status")
+            rig.Panel.WaitFor("Area 1 'Main House' Away", fromLine:=before)
+
+            before = rig.Panel.LineCount
+            rig.HttpPost("devices/" & area1 & "?value=0")
+            Assert.Equal("0", rig.Device("area1")(3))
+            Threading.Thread.Sleep(1000)
+            Assert.DoesNotContain("Command", rig.Panel.Output(before))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnAreaChangeOnTheKeypadUpdatesItsDevice()
+        Using rig As New Rig()
+            rig.StartPlugIn()
+            rig.Panel.Send("area 1 night")
+            Dim area1() As String = rig.WaitForDevice("area1", 3, "3")
+            Assert.Equal({"Main House", "3", "Arm Night"}, area1.Skip(2).Take(3).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AZoneChangeOnThePanelUpdatesItsDevice()
+        Using rig As New Rig()
+            rig.StartPlugIn()
+            Dim started As Date = Date.Parse(rig.Device("Living Room Window")(5))
+            Threading.Thread.Sleep(1100)
+            rig.Panel.Send("zone 2 notready")
+            Dim zone() As String = rig.WaitForDevice("Living Room Window", 4, "NOT READY")
+            Assert.Equal("0", zone(3))
+            Assert.True(Date.Parse(zone(5)) > started)
+            Assert.Equal("SECURE", rig.Device("Front Door")(4))
+
+            rig.Panel.Send("zone 2 secure")
+            Assert.Equal("1", rig.WaitForDevice("Living Room Window", 4, "SECURE")(3))
+        End Using
+    End Sub
+
+End Class
