@@ -837,8 +837,8 @@ Public Class HSPI
         ac = Nothing
         acz = Nothing
         err = ""
-        Dim HAIactionNumber As Integer
-        Dim zoneNumber As Integer
+        Dim HAIactionNumber As Integer = -1
+        Dim zoneNumber As Integer = -1
         Dim DRIFTItemIncr As Integer
         Try
 
@@ -874,7 +874,7 @@ Public Class HSPI
                         ' The area list and the command list both write SubTANumber, so it ends up
                         ' holding whichever of the two came later in the post. HAIactionNumber and
                         ' zoneNumber keep the two values apart; a list missing from the post
-                        ' leaves its variable at 0.
+                        ' leaves its variable at -1.
                         mr.TrigActInfo.SubTANumber = Convert.ToInt32(Val(sValue.Trim))
                         HAIactionNumber = Convert.ToInt32(Val(sValue.Trim))
                     Case Is = "AreaActionList"
@@ -918,13 +918,13 @@ Public Class HSPI
                 Catch ex As Exception
                     ac = Nothing
                 End Try
-                ' AreaId is replaced by the posted area number here, which is 0 when the area list
-                ' was not posted. AreaCommand is replaced only when SubTANumber is positive.
-                If mr.TrigActInfo.TANumber > 0 Then
+                ' Only a posted list replaces its value, so a post of one list keeps the other's
+                ' stored value.
+                If zoneNumber >= 0 Then
                     ac.SetTo = Classes.AreaAction.eSetTo.AreaSet
                     ac.AreaId = zoneNumber
                 End If
-                If mr.TrigActInfo.SubTANumber > 0 Then
+                If HAIactionNumber >= 0 Then
                     ac.SetTo = Classes.AreaAction.eSetTo.CommandSet
                     ac.AreaCommand = HAIactionNumber
                 End If
