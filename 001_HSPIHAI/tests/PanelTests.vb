@@ -8,6 +8,11 @@ Public Class PanelTests
         Using rig As New Rig()
             rig.StartPlugIn()
             Dim area1 As String = rig.Device("area1")(0)
+            rig.HttpPost("devices/" & area1 & "?value=0")
+            Assert.Equal("0", rig.Device("area1")(3))
+            Threading.Thread.Sleep(1000)
+            Assert.DoesNotContain("Command", rig.Panel.Output())
+
             Dim commands() As String = {"DisarmToOff", "ArmToDay", "ArmToNight", "ArmToAway", "ArmToVacation", "ArmToDayInstant", "ArmToNightDelayed"}
             For value As Integer = 1 To 7
                 Dim mark As Integer = rig.Panel.LineCount
@@ -19,15 +24,9 @@ Public Class PanelTests
             rig.HttpPost("devices/" & area1 & "?value=4")
             rig.Panel.WaitFor("Command ArmToAway area 1", fromLine:=before)
             rig.WaitForDevice("area1", 4, "Arm Away")
-            Assert.Equal("4", rig.Device("area1")(3))
+            rig.WaitForDevice("area1", 3, "4")
             rig.Panel.Send("status")
             rig.Panel.WaitFor("Area 1 'Main House' Away", fromLine:=before)
-
-            before = rig.Panel.LineCount
-            rig.HttpPost("devices/" & area1 & "?value=0")
-            Assert.Equal("0", rig.Device("area1")(3))
-            Threading.Thread.Sleep(1000)
-            Assert.DoesNotContain("Command", rig.Panel.Output(before))
         End Using
     End Sub
 
@@ -48,7 +47,9 @@ Public Class PanelTests
             Dim started As Date = Date.Parse(rig.Device("Living Room Window")(5))
             Threading.Thread.Sleep(1100)
             rig.Panel.Send("zone 2 notready")
-            Dim zone() As String = rig.WaitForDevice("Living Room Window", 4, "NOT READY")
+            rig.WaitForDevice("Living Room Window", 4, "NOT READY")
+            Threading.Thread.Sleep(500)
+            Dim zone() As String = rig.Device("Living Room Window")
             Assert.Equal("0", zone(3))
             Assert.True(Date.Parse(zone(5)) > started)
             Assert.Equal("SECURE", rig.Device("Front Door")(4))
