@@ -747,7 +747,8 @@ Partial Public Class HAI_v2
     End Sub
     ''' <summary>
     ''' On a model match GotControllerInfo is raised with the controller's model and version
-    ''' and the handler returns; otherwise the connection is dropped.
+    ''' and the handler returns; otherwise the connection is dropped and GotControllerInfo is
+    ''' still raised at the end with what HAC holds.
     ''' </summary>
     Private Sub HandleIdentifyController(ByVal M As clsOmniLinkMessageQueueItem, ByVal B() As Byte, ByVal Timeout As Boolean)
         'Handles the response from our code in the previous Sub. How we respond to

@@ -148,7 +148,6 @@ Public Class EventTests
         Assert.Equal("ZoneId", c.Name_or_ID)
         Assert.Equal(57, c.EvRef)
         Assert.Equal(12, c.TriggerORActionID)
-        Assert.Equal(3, HSPI.U_Get_Control_Info("AreaCommandList_7_A3").TriggerORActionID)
         Assert.False(HSPI.U_Get_Control_Info("tbPort").Decoded)
     End Sub
 

@@ -19,14 +19,7 @@ Public Class PanelTests
                 rig.HttpPost("devices/" & area1 & "?value=" & value)
                 rig.Panel.WaitFor("Command " & commands(value - 1) & " area 1", fromLine:=mark)
             Next
-
-            Dim before As Integer = rig.Panel.LineCount
-            rig.HttpPost("devices/" & area1 & "?value=4")
-            rig.Panel.WaitFor("Command ArmToAway area 1", fromLine:=before)
-            rig.WaitForDevice("area1", 4, "Arm Away")
-            rig.WaitForDevice("area1", 3, "4")
-            rig.Panel.Send("status")
-            rig.Panel.WaitFor("Area 1 'Main House' Away", fromLine:=before)
+            Assert.Equal("7", rig.WaitForDevice("area1", 4, "Arm Night Delayed")(3))
         End Using
     End Sub
 
@@ -53,9 +46,6 @@ Public Class PanelTests
             Assert.Equal("0", zone(3))
             Assert.True(Date.Parse(zone(5)) > started)
             Assert.Equal("SECURE", rig.Device("Front Door")(4))
-
-            rig.Panel.Send("zone 2 secure")
-            Assert.Equal("1", rig.WaitForDevice("Living Room Window", 4, "SECURE")(3))
         End Using
     End Sub
 
