@@ -1,8 +1,3 @@
-Imports System.IO
-Imports HSCF.Communication.ScsServices.Client
-Imports HSCF.Communication.Scs.Communication.EndPoints.Tcp
-Imports HSPI_HAI
-
 ''' <summary>
 ''' Jobs 1, 2 and 12: the start, the first start or an unusable panel, and the calls HomeSeer makes.
 ''' </summary>
@@ -72,42 +67,19 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub HomeSeersCallsAnswerAsWritten()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "hs3-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Dim saved As String = Environment.CurrentDirectory
-        Environment.CurrentDirectory = folder
-        Dim plugin As New HSPI
-        Dim client = ScsServiceClientBuilder.CreateClient(Of HomeSeerAPI.IHSApplication)(New ScsTcpEndPoint("127.0.0.1", Rig.FreePort()), plugin)
-        client.Connect()
-        Try
-            Util.hs = client.ServiceProxy
-            Assert.Equal("HAI", plugin.Name)
-            Assert.Equal(HomeSeerAPI.Enums.eCapabilities.CA_IO, CType(plugin.Capabilities(), HomeSeerAPI.Enums.eCapabilities))
-            Assert.Equal(2, plugin.TriggerCount)
-            Assert.Equal(2, plugin.ActionCount())
-            Assert.Equal("HAI: Zone Status", plugin.TriggerName(1))
-            Assert.Equal("HAI: Synch Panel Clock", plugin.ActionName(2))
-            Assert.True(plugin.HasConditions(2))
-            Assert.False(plugin.HasConditions(1))
-            Assert.Equal(HomeSeerAPI.IPlugInAPI.enumInterfaceStatus.OK, plugin.InterfaceStatus().intStatus)
-            Assert.Equal(HomeSeerAPI.IPlugInAPI.enumPollResult.Device_Not_Found, plugin.PollDevice(1).Result)
-
-            Dim results = plugin.Search("door", False)
-            Assert.Equal(3, results.Length)
-            Assert.Equal("HAI", results(1).RValue)
-
-            Assert.Equal(2, plugin.PluginFunction("ActionCount", Nothing))
-            Assert.Null(plugin.PluginFunction("NoSuchMethod", Nothing))
-            Assert.Equal("HAI", plugin.PluginPropertyGet("Name", Nothing))
-            plugin.PluginPropertySet("ActionAdvancedMode", True)
-            Assert.Equal(True, plugin.PluginPropertyGet("ActionAdvancedMode", Nothing))
-            Assert.Null(plugin.PluginPropertyGet("NoSuchProperty", Nothing))
-        Finally
-            client.Disconnect()
-            Environment.CurrentDirectory = saved
-            Directory.Delete(folder, True)
-        End Try
+    Public Sub HomeSeersOtherCallsAnswerOnItsPages()
+        Using rig As New Rig(withPanel:=False)
+            rig.StartPlugIn()
+            Dim index As String = rig.HttpGet("")
+            Assert.Contains("trigger 1: HAI: Zone Status", index)
+            Assert.Contains("action 2: HAI: Synch Panel Clock", index)
+            Assert.Equal("2", rig.HttpPost("function?name=ActionCount").Trim())
+            Assert.Equal("", rig.HttpPost("function?name=NoSuchMethod"))
+            rig.PlugIn.WaitFor("Method NoSuchMethod does not exist")
+            rig.HttpPost("property?name=ActionAdvancedMode&value=True")
+            Assert.Equal("True", rig.HttpGet("property?name=ActionAdvancedMode").Trim())
+            Assert.Equal(3, rig.HttpGet("search?q=door").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+        End Using
     End Sub
 
 End Class

@@ -1,9 +1,14 @@
 ' Stand-in for HomeSeer HS3's web server and its device and events pages, reduced to plain HTML/text
 ' addresses a person or a test can drive with curl:
-'   GET  /                          the registered pages and links (HTML)
+'   GET  /                          the registered pages and links, the plug-in, its trigger and action types (HTML)
 '   GET  /<page>?<query>            the plug-in's GetPagePlugin;  POST /<page> (form) its PostBackProc
 '   GET  /devices                   a line a device: ref, name, location, value, string, last change (tabs)
 '   POST /devices/<ref>?value=<n>   SetIOMulti with one CAPIControl; answers the device's line
+'   POST /devices/<ref>/poll        PollDevice; answers its result's name
+'   GET  /search?q=<text>[&regex=True]   Search: a line a result, type, description, value (tabs)
+'   POST /function?name=<proc>      PluginFunction with the arg=<v> values in order; answers the result, empty for Nothing
+'   GET  /property?name=<p>         PluginPropertyGet;  POST /property?name=<p>&value=<v> PluginPropertySet
+'                                   (a value or arg goes as a script passes it: True/False, a whole number, else text)
 '   POST /events?name=<name>        makes an event, answers its ref
 '   GET  /events                    each event with its trigger, actions and runs
 '   GET  /events/<ref>/trigger?type=<n>   sets the trigger (new UID), answers TriggerBuildUI
@@ -102,6 +107,17 @@ Namespace HomeSeerAPI
             End If
             If path = "devices" AndAlso method = "GET" Then Return DevicesText()
             If parts.Length = 2 AndAlso parts(0) = "devices" AndAlso method = "POST" Then Return ControlDevice(ToNumber(parts(1)), q("value"))
+            If parts.Length = 3 AndAlso parts(0) = "devices" AndAlso parts(2) = "poll" AndAlso method = "POST" Then Return CurrentPlugin().PollDevice(ToNumber(parts(1))).Result.ToString & vbLf
+            If path = "search" AndAlso method = "GET" Then Return SearchText(q("q"), If(q("regex"), "").ToLowerInvariant() = "true")
+            If path = "function" AndAlso method = "POST" Then
+                Dim args() As String = HttpUtility.ParseQueryString(query & "&" & body).GetValues("arg")
+                Return AsText(CurrentPlugin().PluginFunction(q("name"), If(args Is Nothing, Nothing, args.Select(AddressOf ScriptValue).ToArray())))
+            End If
+            If path = "property" AndAlso method = "GET" Then Return AsText(CurrentPlugin().PluginPropertyGet(q("name"), Nothing))
+            If path = "property" AndAlso method = "POST" Then
+                CurrentPlugin().PluginPropertySet(q("name"), ScriptValue(q("value")))
+                Return "PluginPropertySet done" & vbLf
+            End If
             If path = "events" AndAlso method = "GET" Then Return EventsText()
             If path = "events" AndAlso method = "POST" Then Return NewEvent(q("name")) & vbLf
             If parts.Length = 3 AndAlso parts(0) = "events" Then
@@ -156,9 +172,51 @@ Namespace HomeSeerAPI
             End Try
         End Function
 
+        ''' <summary>A value as a script passes it: True/False as a Boolean, a whole number as an Integer, else the text.</summary>
+        Private Shared Function ScriptValue(text As String) As Object
+            Dim b As Boolean
+            Dim n As Integer
+            If Boolean.TryParse(text, b) Then Return b
+            If Integer.TryParse(text, NumberStyles.Integer, CultureInfo.InvariantCulture, n) Then Return n
+            Return text
+        End Function
+
+        ''' <summary>A plug-in's answer as a line of text, or "" for Nothing.</summary>
+        Private Shared Function AsText(value As Object) As String
+            If value Is Nothing Then Return ""
+            Return OneLine(Convert.ToString(value, CultureInfo.InvariantCulture)) & vbLf
+        End Function
+
+        Private Function SearchText(text As String, regex As Boolean) As String
+            Dim sb As New StringBuilder
+            For Each r As SearchReturn In CurrentPlugin().Search(If(text, ""), regex)
+                sb.Append(r.RType.ToString & vbTab & OneLine(r.RDescription) & vbTab & OneLine(r.RValue) & vbLf)
+            Next
+            Return sb.ToString
+        End Function
+
         Private Function IndexPage() As String
             Dim sb As New StringBuilder
             sb.Append("<html><head><title>HomeSeer</title></head><body>" & vbLf & "<h1>HomeSeer</h1>" & vbLf & "<ul>" & vbLf)
+            Dim current As IPlugInAPI
+            SyncLock storeLock
+                current = plugin
+            End SyncLock
+            If current IsNot Nothing Then
+                ' HomeSeer's plug-in list, and the trigger and action types of its event editor.
+                sb.Append("<li>plug-in: " & Scheduler.Enc(Ask(Function() current.Name)) & ", instance " & Scheduler.Enc(Ask(Function() current.InstanceFriendlyName())) &
+                          ", capabilities " & Ask(Function() current.Capabilities()) & ", access level " & Ask(Function() current.AccessLevel()) &
+                          ", interface status " & Ask(Function() current.InterfaceStatus().intStatus.ToString) & "</li>" & vbLf)
+                For n As Integer = 1 To current.TriggerCount
+                    Dim number As Integer = n
+                    sb.Append("<li>trigger " & n & ": " & Scheduler.Enc(Ask(Function() current.TriggerName(number))) & ", sub-triggers " &
+                              Ask(Function() current.SubTriggerCount(number)) & ", has conditions " & Ask(Function() current.HasConditions(number)) & "</li>" & vbLf)
+                Next
+                For n As Integer = 1 To current.ActionCount()
+                    Dim number As Integer = n
+                    sb.Append("<li>action " & n & ": " & Scheduler.Enc(Ask(Function() current.ActionName(number))) & "</li>" & vbLf)
+                Next
+            End If
             SyncLock storeLock
                 For Each p In pages
                     sb.Append("<li>page: <a href='/" & Scheduler.Enc(p) & "'>" & Scheduler.Enc(p) & "</a></li>" & vbLf)
