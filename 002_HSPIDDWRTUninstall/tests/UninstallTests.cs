@@ -43,7 +43,8 @@ namespace HSPI_DDWRT_Uninstall.Tests
             string work = NewWorkDir();
             string hs = Path.Combine(work, HomeSeerFolder);
             Directory.CreateDirectory(Path.Combine(hs, "Config"));
-            Directory.CreateDirectory(Path.Combine(hs, "html", "images", "HAI"));
+            Directory.CreateDirectory(Path.Combine(hs, "html", "images", "HAI", "HAIold"));
+            Directory.CreateDirectory(Path.Combine(hs, "Data", "HAI"));
             Directory.CreateDirectory(Path.Combine(hs, "html", "ui"));
             string[] removed = { "HAI.dll", "Config/HAI.ini", "HAI_Shared.dll" , "html/images/HAI/hai.jpg" };
             string[] kept = { "HSPI_HAI.exe", "HAI.exe", "html/HAIlogo.gif", "html/ui/HAIpage.js", "Config/other.ini" };
@@ -57,6 +58,9 @@ namespace HSPI_DDWRT_Uninstall.Tests
             Assert.False(File.Exists(Path.Combine(hs, "Config/HAI.ini")));
             Assert.False(File.Exists(Path.Combine(hs, "HAI_Shared.dll")));
             Assert.False(Directory.Exists(Path.Combine(hs, "html", "images", "HAI")));
+            // A matching folder inside another one stops nothing.
+            Assert.DoesNotContain("Could not find", output);
+            Assert.False(Directory.Exists(Path.Combine(hs, "Data", "HAI")));
             foreach (string f in new[] { "HSPI_HAI.exe", "HAI.exe", "html/HAIlogo.gif", "html/ui/HAIpage.js", "Config/other.ini" })
                 Assert.True(File.Exists(Path.Combine(hs, f)), f + " should stay");
             Assert.Contains("HAI.dll]", output);

@@ -36,7 +36,7 @@ namespace HSPI_DDWRT_Uninstall
                 foreach (System.IO.FileInfo file in Files)
                 {
                     System.Console.WriteLine("[" + file.FullName + "]");
-                    if (!extensions.Contains(file.Extension) & !file.FullName.Contains("ui")) file.Delete();
+                    if (System.Array.IndexOf(extensions.Split(','), file.Extension) < 0 & !file.FullName.Contains("ui")) file.Delete();
                 }
                 // Remove HAI directories.
                 d = new System.IO.DirectoryInfo("c:\\program files\\homeseer hs3\\");
@@ -44,7 +44,8 @@ namespace HSPI_DDWRT_Uninstall
                 foreach (System.IO.DirectoryInfo subd in subdir)
                 {
                     System.Console.WriteLine("[" + subd.FullName + "]");
-                    subd.Delete(true);
+                    // A folder inside one deleted before it is gone already.
+                    if (System.IO.Directory.Exists(subd.FullName)) subd.Delete(true);
                 }
             }
             catch (System.Exception ex)
