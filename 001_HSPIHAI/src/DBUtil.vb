@@ -19,11 +19,11 @@ Public Class DBUtil
     Dim _dATABASE As String
 
     ''' <summary>
-    ''' Runs as one multi-statement command and drops any existing hai database, so its EventLog
-    ''' rows are lost. {0} and {3} take the user, {1} and {4} the host, and {2} the password. id is
-    ''' SMALLINT UNSIGNED, so it tops out at 65535 rows.
+    ''' Runs as one multi-statement command and keeps an existing database, its EventLog rows and
+    ''' its account, whose password it sets anew. {0} and {3} take the user, {1} and {4} the host,
+    ''' {2} the password and {5} the database. The account may only add rows to EventLog.
     ''' </summary>
-    Dim CREATEDBSCHEMA As String = "DROP DATABASE IF EXISTS hai; CREATE DATABASE IF NOT EXISTS hai; USE hai; DROP TABLE IF EXISTS EventLog; CREATE TABLE EventLog (id SMALLINT UNSIGNED ZEROFILL NOT NULL AUTO_INCREMENT,eventTypeId SMALLINT,eventMsg VARCHAR(150) NULL,msgTime TIMESTAMP DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP,PRIMARY KEY (id)); CREATE USER '{0}'@'{1}' IDENTIFIED BY '{2}'; GRANT ALL PRIVILEGES ON *.* TO '{3}'@'{4}';"
+    Dim CREATEDBSCHEMA As String = "CREATE DATABASE IF NOT EXISTS `{5}`; USE `{5}`; CREATE TABLE IF NOT EXISTS EventLog (id INT UNSIGNED ZEROFILL NOT NULL AUTO_INCREMENT,eventTypeId SMALLINT,eventMsg VARCHAR(150) NULL,msgTime TIMESTAMP DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP,PRIMARY KEY (id)); CREATE USER IF NOT EXISTS '{0}'@'{1}' IDENTIFIED BY '{2}'; ALTER USER '{0}'@'{1}' IDENTIFIED BY '{2}'; GRANT INSERT ON `{5}`.EventLog TO '{3}'@'{4}';"
 
     Sub New(ByVal dbName As String, ByVal dbHost As String, ByVal dbport As String, ByVal dbUser As String, ByVal dbPass As String, ByVal dbRoot As String)
         gDbName = dbName : gDbHost = dbHost : gDbPort = dbport : gDbUser = dbUser : gDbPass = dbPass : gDbRoot = dbRoot
@@ -60,11 +60,11 @@ Public Class DBUtil
         Dim q As MySqlCommand
         Try
             Log("DBUtil: createSchema: creating schema...", LogType.LOG_TYPE_DEBUG)
-            ' The values are spliced inside quoted SQL literals, so each is escaped first. Nothing
-            ' becomes an empty string.
-            q = New MySqlCommand(String.Format(CREATEDBSCHEMA, EscapeSql(gDbUser), EscapeSql(gDbHost), EscapeSql(gDbPass), EscapeSql(gDbUser), EscapeSql(gDbHost)), gConn)
+            ' The values are spliced inside quoted SQL literals, so each is escaped first, and the
+            ' database name inside backquotes, which it doubles. Nothing becomes an empty string.
+            q = New MySqlCommand(String.Format(CREATEDBSCHEMA, EscapeSql(gDbUser), EscapeSql(gDbHost), EscapeSql(gDbPass), EscapeSql(gDbUser), EscapeSql(gDbHost), Replace(gDbName, "`", "``")), gConn)
             ' This logs the same script with the password masked.
-            Log("DBUtil: createSchema: " & String.Format(CREATEDBSCHEMA, gDbUser, gDbHost, "****", gDbUser, gDbHost), LogType.LOG_TYPE_DEBUG)
+            Log("DBUtil: createSchema: " & String.Format(CREATEDBSCHEMA, gDbUser, gDbHost, "****", gDbUser, gDbHost, gDbName), LogType.LOG_TYPE_DEBUG)
             q.ExecuteNonQuery()
         Catch ex As Exception
             Log("DBUtil: createSchema: " & ex.Message, LogType.LOG_TYPE_DEBUG)
@@ -121,6 +121,9 @@ Public Class DBUtil
         Connect = False
         If Not gConn Is Nothing Then
             gConn.Close()
+        Else
+            ' Close and Dispose let go of the connection; a new one is made to reconnect.
+            gConn = New MySqlConnection
         End If
         Try
             If Not CheckConnection() Then
@@ -129,11 +132,12 @@ Public Class DBUtil
                     Log("DBUtil: opening database with ConnectionString=[" & String.Format(gConnectionString_root, gDbHost, gDbPort, "****") & "]", LogType.LOG_TYPE_DEBUG)
                     gConn.Open()
                     ' The flag is set before the schema script runs. If that script fails, the
-                    ' outer Catch clears it.
+                    ' root connection is closed here and the outer Catch clears the flag.
                     gConnected = True
                     createSchema()
                     gConn.Close()
                 Catch ex As Exception
+                    gConn.Close()
                     Log("DBUtil: (ex2): " & ex.Message, LogType.LOG_TYPE_DEBUG)
                     Log("DBUtil: (ex2): " & "The root password is invalid.  Edit the password in the HAI configuration page.", LogType.LOG_TYPE_DEBUG)
                     Throw New Exception(ex.Message)

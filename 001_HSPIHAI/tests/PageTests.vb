@@ -79,6 +79,55 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub TheLogDatabaseOfItsNameKeepsItsRowsAndIsReachedAgain()
+        Dim root As String = "server=127.0.0.1;port=3306;uid=root;pwd=" & Environment.GetEnvironmentVariable("HAI_TEST_MYSQL_ROOT") & ";pooling=false"
+        Using conn As New MySqlConnection(root)
+            conn.Open()
+            Call New MySqlCommand("DROP USER IF EXISTS 'hai_log'@'127.0.0.1'; DROP DATABASE IF EXISTS hai_log;", conn).ExecuteNonQuery()
+        End Using
+        Dim count = Function(msg As String)
+                        Using conn As New MySqlConnection(root)
+                            conn.Open()
+                            Dim q As New MySqlCommand("SELECT COUNT(*) FROM hai_log.EventLog WHERE eventMsg = @m", conn)
+                            q.Parameters.AddWithValue("@m", msg)
+                            Return Convert.ToInt64(q.ExecuteScalar())
+                        End Using
+                    End Function
+
+        ' A database name other than hai, and an account that may only add rows.
+        Dim db As New HSPI_HAI.DBUtil("hai_log", "127.0.0.1", "3306", "hai_log", "pw1", Environment.GetEnvironmentVariable("HAI_TEST_MYSQL_ROOT"))
+        Assert.True(db.gConnected)
+        db.DBLog(1, "first")
+        Assert.Equal(1L, count("first"))
+        Using conn As New MySqlConnection(root)
+            conn.Open()
+            Dim grants As New List(Of String)
+            Using r = New MySqlCommand("SHOW GRANTS FOR 'hai_log'@'127.0.0.1'", conn).ExecuteReader()
+                While r.Read()
+                    grants.Add(r.GetString(0))
+                End While
+            End Using
+            Assert.DoesNotContain(grants, Function(g) g.Contains("ALL PRIVILEGES"))
+            ' Row ids go past 65535.
+            Call New MySqlCommand("ALTER TABLE hai_log.EventLog AUTO_INCREMENT = 65536", conn).ExecuteNonQuery()
+        End Using
+
+        ' Closed, it connects again when asked.
+        db.Close()
+        Assert.False(String.IsNullOrEmpty(db.getMySQLVersion()))
+        Assert.True(db.gConnected)
+        db.DBLog(1, "past 65535")
+        Assert.Equal(1L, count("past 65535"))
+        db.Close()
+
+        ' With the account's password changed in the settings, root sets it anew and the rows stay.
+        db = New HSPI_HAI.DBUtil("hai_log", "127.0.0.1", "3306", "hai_log", "pw2", Environment.GetEnvironmentVariable("HAI_TEST_MYSQL_ROOT"))
+        Assert.True(db.gConnected)
+        Assert.Equal(1L, count("first"))
+        db.Close()
+    End Sub
+
+    <Fact>
     Public Sub InDebugModeMessagesGoToTheDebugFileAndTheConsole()
         Using rig As New Rig(withPanel:=False)
             rig.StartPlugIn()
