@@ -136,7 +136,10 @@ Partial Public Class HAI_v2
         For i = 0 To Main.colZones.Count - 1 Step 1
 
             Dim zo As Classes.Zone
-            zo = Main.colZones.GetByIndex(i)
+            ' Under the lock, so a zone being replaced by a status reply is never read half way.
+            SyncLock Main.colZones
+                zo = Main.colZones.GetByIndex(i)
+            End SyncLock
 
             ' Start and end object numbers are the same, so each request covers exactly one zone
             ' and gets its own reply.
@@ -254,7 +257,7 @@ Partial Public Class HAI_v2
 
         Dim b() As Byte = Nothing
         Dim x As New HAI_Shared.clsOL2MsgStatus(HAC.Connection, b)
-        For i As Integer = 0 To x.AreaCount
+        For i As Integer = 0 To x.AreaCount - 1
             HAC.Areas.CopyStatus(x, i)
         Next i
 
@@ -615,12 +618,10 @@ Partial Public Class HAI_v2
                                     Util.Log("-->Unsolicited: getting zone object number [" & x.ObjectNumber(i) & "]  zone=[" & z.Number & "]", Util.LogType.LOG_TYPE_DEBUG)
 
                                     Dim zoneC As Classes.Zone
-                                    ' If colZones holds no entry for z.Number, such as a zone left
-                                    ' out of the config read because it was unnamed, zoneC is not
-                                    ' a usable zone and the lines below throw. The Catch logs and
-                                    ' rethrows, which also stops the remaining zones in this
-                                    ' message.
+                                    ' colZones holds no entry for a zone left out of the config
+                                    ' read because it was unnamed; such a zone is passed over.
                                     zoneC = Main.colZones.Item(z.Number)
+                                    If zoneC Is Nothing Then Continue For
 
                                     ' The previous status is kept before overwriting, so handlers
                                     ' of GotZoneStatusChange can compare old and new.
@@ -654,8 +655,9 @@ Partial Public Class HAI_v2
                             Next i
 
                         Case enuObjectType.Area
-                            Dim ap As New HAI_Shared.clsOL2MsgProperties(HAC.Connection, B)
-                            HAC.Areas.CopyProperties(ap)
+                            For i As Integer = 0 To x.AreaStatusCount() - 1
+                                HAC.Areas.CopyExtendedStatus(x, i)
+                            Next i
                             Util.Log("Area change event raised...", Util.LogType.LOG_TYPE_DEBUG)
 
                             ' Events go out for areas 1 through 8 on every area message, whichever
@@ -764,9 +766,10 @@ Partial Public Class HAI_v2
                     Return
                 End If
                 HAC.Connection.Disconnect()
+            Else
+                'Perform error checking.
+                HAC.Connection.Disconnect()
             End If
-            'Perform error checking.
-            HAC.Connection.Disconnect()
         Else
             If ((B.Length > 3) AndAlso (B(2) = enuOmniLink2MessageType.SystemInformation)) Then
                 Dim SI As New clsOL2MsgSystemInformation(HAC.Connection, B)
@@ -778,9 +781,10 @@ Partial Public Class HAI_v2
                     Return
                 End If
                 HAC.Connection.Disconnect()
+            Else
+                'Perform error checking.
+                HAC.Connection.Disconnect()
             End If
-            'Perform error checking.
-            HAC.Connection.Disconnect()
         End If
 
         RaiseEvent GotControllerInfo(HAC.GetModelText(), HAC.GetVersionText())

@@ -117,6 +117,8 @@ Module Util
         Try
             'continuously check for trigger (or action) conditions
             While (HSPI.bShutDown = False)
+                ' A failure while processing is logged and the loop goes on, so later triggers still fire.
+                Try
 
                 If Main.colTrigs Is Nothing Then
                     Trig_ARE.WaitOne(10000)
@@ -151,6 +153,9 @@ Module Util
 
                 If TrigInfoS Is Nothing Then Continue While
                 If TrigInfoS.Count <= 0 Then Continue While
+                ' Zones whose change fired a trigger; their flag is cleared once every trigger has
+                ' seen the change.
+                Dim firedZones As New List(Of Classes.Zone)
                 For Each TrigInfo In TrigInfoS
                     Dim myTrig As strTrigger
 
@@ -183,6 +188,7 @@ Module Util
                         'objects status versus the trigger status to see if we have a FIRE!!
                         If objZoneTrigger.ZoneStatus = 1 Then
                             objZone = colZones(objZoneTrigger.ZoneId)
+                            If objZone Is Nothing Then Continue For
                             If objZone.zoneChanged = False Then Continue For
                             If objZone.zoneId <> objZoneTrigger.ZoneId Then Continue For
                             If objZone.status = objZoneTrigger.ZoneStatusTrigger Then
@@ -190,7 +196,7 @@ Module Util
                                 Log("-->" & objZone.ToString, LogType.LOG_TYPE_DEBUG)
                                 Log("-->" & objZoneTrigger.ToString, LogType.LOG_TYPE_DEBUG)
                                 callback.TriggerFire(IFACE_NAME, TrigInfo)
-                                objZone.zoneChanged = False
+                                firedZones.Add(objZone)
                                 SyncLock colZones
                                     colZones.Remove(objZoneTrigger.ZoneId)
                                     colZones.Add(objZoneTrigger.ZoneId, objZone)
@@ -207,7 +213,7 @@ Module Util
                                 Log("-->" & objZone.ToString, LogType.LOG_TYPE_DEBUG)
                                 Log("-->" & objZoneTrigger.ToString, LogType.LOG_TYPE_DEBUG)
                                 callback.TriggerFire(IFACE_NAME, TrigInfo)
-                                objZone.zoneChanged = False
+                                firedZones.Add(objZone)
                                 SyncLock colZones
                                     colZones.Remove(objZoneTrigger.ZoneId)
                                     colZones.Add(objZoneTrigger.ZoneId, objZone)
@@ -216,7 +222,13 @@ Module Util
                         End If
                     End If
                 Next
+                For Each objZone In firedZones
+                    objZone.zoneChanged = False
+                Next
 
+                Catch ex As Exception
+                    Log("Exception in Trig_Proc " & ex.Message, LogType.LOG_TYPE_ERROR)
+                End Try
             End While
 
         Catch ex As Exception
@@ -314,6 +326,7 @@ Module Util
                     Dim debugFile As String = hs.GetINISetting("config", "debugFile", "Logs/HAI.log", INIFILE)
                     IO.File.AppendAllText(debugFile, vbNewLine & Now & " [" & logType & "]  [" & msg & "]")
                     If consoleOutput Then Console.WriteLine(Now & "--" & msg)
+                    If (logToHomeseer And (logType = LogType.LOG_TYPE_ERROR)) Then hs.WriteLog(IFACE_NAME, msg) ' Errors always show.
                 Else
                     If (logToHomeseer And (logType <> LogType.LOG_TYPE_DEBUG)) Then hs.WriteLog(IFACE_NAME, msg) ' Only log non debug messages to windows log.
                     If (consoleOutput And (logType <> LogType.LOG_TYPE_DEBUG)) Then Console.WriteLine(msg)

@@ -46,13 +46,21 @@ Public Class EventTests
             Assert.Contains("configured=False", EventLines(rig, ev(0)))
             SetTrigger(rig, ev, "ZoneStatus=1", "ZoneStatusTrigger=0", "ZoneId=2")
             Assert.Contains("configured=True text=The Zone Living Room Window changes and becomes  NOT READY", EventLines(rig, ev(0)))
+            ' A trigger on zone 4, which the plug-in does not list (it has no name), and a second
+            ' trigger on the same change of zone 2.
+            Dim unlisted() As String = NewEvent(rig, "trigger", 1, ui)
+            SetTrigger(rig, unlisted, "ZoneStatus=1", "ZoneStatusTrigger=0", "ZoneId=4")
+            Dim second() As String = NewEvent(rig, "trigger", 1, ui)
+            SetTrigger(rig, second, "ZoneStatus=1", "ZoneStatusTrigger=0", "ZoneId=2")
 
             rig.Panel.Send("zone 3 notready")
             Threading.Thread.Sleep(1500)
             rig.Panel.Send("zone 2 notready")
             WaitForRuns(rig, ev(0), 1)
+            WaitForRuns(rig, second(0), 1)
             Threading.Thread.Sleep(1500)
             Assert.Contains("runs=1", EventLines(rig, ev(0)))
+            Assert.Contains("runs=0", EventLines(rig, unlisted(0)))
         End Using
     End Sub
 

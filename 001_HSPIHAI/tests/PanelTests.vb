@@ -39,8 +39,11 @@ Public Class PanelTests
             rig.StartPlugIn()
             Dim started As Date = Date.Parse(rig.Device("Living Room Window")(5))
             Threading.Thread.Sleep(1100)
+            ' Zone 4 has no name, so the plug-in does not list it: its change is passed over.
+            rig.Panel.Send("zone 4 notready")
             rig.Panel.Send("zone 2 notready")
             rig.WaitForDevice("Living Room Window", 4, "NOT READY")
+            Assert.DoesNotContain("a handler failed", rig.PlugIn.Output())
             Threading.Thread.Sleep(500)
             Dim zone() As String = rig.Device("Living Room Window")
             Assert.Equal("0", zone(3))

@@ -170,11 +170,17 @@ Public Class clsAreas
         End Get
     End Property
 
-    ' From a Properties message (name and mode) or an area's ExtendedStatus message (mode; the name is kept).
+    ' Name and mode from a Properties message; a message of another type holds no properties and changes nothing.
     Public Sub CopyProperties(ByVal ap As clsOL2MsgProperties)
+        If ap.B(2) <> enuOmniLink2MessageType.Properties Then Return
         Dim a As clsArea = Item(ap.ObjectNumber)
         a.AreaMode = CType(Wire.RecordField(ap.B, 0, 1), enuSecurityMode)
-        If ap.Name IsNot Nothing Then a.Name = ap.Name
+        a.Name = ap.Name
+    End Sub
+
+    ' The mode of area record i of an ExtendedStatus message.
+    Public Sub CopyExtendedStatus(ByVal x As clsOL2MsgExtendedStatus, ByVal i As Integer)
+        Item(Wire.RecordField(x.B, i, 0)).AreaMode = CType(Wire.RecordField(x.B, i, 1), enuSecurityMode)
     End Sub
 
     Public Sub CopyStatus(ByVal x As clsOL2MsgStatus, ByVal i As Integer)

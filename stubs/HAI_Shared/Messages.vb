@@ -106,7 +106,7 @@ Public Class clsOL2MsgRequestProperties
     End Function
 End Class
 
-' A Properties message, or an ExtendedStatus message read for its first record (which carries no name).
+' A Properties message.
 Public Class clsOL2MsgProperties
     Friend ReadOnly B() As Byte
     Public Sub New(ByVal Connection As clsOmniLinkConnection, ByVal B() As Byte)
@@ -117,10 +117,8 @@ Public Class clsOL2MsgProperties
             Return Wire.RecordField(B, 0, 0)
         End Get
     End Property
-    ' Nothing when the message carries no name.
     Friend ReadOnly Property Name As String
         Get
-            If B(2) <> enuOmniLink2MessageType.Properties Then Return Nothing
             Return Wire.Text(B, 1 + Wire.RecordSize(Wire.Field(B, 0)))
         End Get
     End Property
@@ -148,6 +146,9 @@ Public Class clsOL2MsgExtendedStatus
         End Get
     End Property
     Public Function ZoneStatusCount() As Integer
+        Return Wire.RecordCount(B)
+    End Function
+    Public Function AreaStatusCount() As Integer
         Return Wire.RecordCount(B)
     End Function
     Public Function ObjectNumber(ByVal i As Integer) As Integer
