@@ -124,8 +124,8 @@ Public Class DBConfig
             Util.Log("InsertZone Exception --> " & ex.Message, Util.LogType.LOG_TYPE_DEBUG)
             Throw New Exception("DBConfig: InsertCode " & ex.Message)
         Finally
-            t.Commit()
-            t.Dispose()
+            If Not t Is Nothing Then t.Commit()
+            If Not t Is Nothing Then t.Dispose()
             If Not command Is Nothing Then command.Dispose()
             If Not sConn Is Nothing Then sConn.Dispose()
             Util.Log("InsertZone finished.", Util.LogType.LOG_TYPE_DEBUG)
@@ -159,7 +159,7 @@ Public Class DBConfig
             Util.Log("GetZoneList " & ex.Message, Util.LogType.LOG_TYPE_DEBUG)
             Throw New Exception("DBConfig: GetZoneList " & ex.Message)
         Finally
-            rs.Close()
+            If Not rs Is Nothing Then rs.Close()
             If Not rs Is Nothing Then rs = Nothing
             If Not command Is Nothing Then command.Dispose()
             If Not sConn Is Nothing Then sConn.Close()
@@ -203,8 +203,8 @@ Public Class DBConfig
             Util.Log("InsertCode Exception --> " & ex.Message, Util.LogType.LOG_TYPE_DEBUG)
             Throw New Exception("DBConfig: InsertCode " & ex.Message)
         Finally
-            t.Commit()
-            t.Dispose()
+            If Not t Is Nothing Then t.Commit()
+            If Not t Is Nothing Then t.Dispose()
             If Not command Is Nothing Then command.Dispose()
             If Not sConn Is Nothing Then sConn.Dispose()
             Util.Log("InsertCode finished.", Util.LogType.LOG_TYPE_DEBUG)
@@ -234,7 +234,7 @@ Public Class DBConfig
             Util.Log("GetCodeList " & ex.Message, Util.LogType.LOG_TYPE_DEBUG)
             Throw New Exception("DBConfig: GetCodeList " & ex.Message)
         Finally
-            rs.Close()
+            If Not rs Is Nothing Then rs.Close()
             If Not rs Is Nothing Then rs = Nothing
             If Not command Is Nothing Then command.Dispose()
             If Not sConn Is Nothing Then sConn.Close()
@@ -279,8 +279,8 @@ Public Class DBConfig
             Util.Log("InsertArea Exception --> " & ex.Message, Util.LogType.LOG_TYPE_DEBUG)
             Throw New Exception("DBConfig: InsertArea " & ex.Message)
         Finally
-            t.Commit()
-            t.Dispose()
+            If Not t Is Nothing Then t.Commit()
+            If Not t Is Nothing Then t.Dispose()
             If Not command Is Nothing Then command.Dispose()
             If Not sConn Is Nothing Then sConn.Dispose()
             Util.Log("InsertCode finished.", Util.LogType.LOG_TYPE_DEBUG)
@@ -310,7 +310,7 @@ Public Class DBConfig
             Util.Log("GetAreaList " & ex.Message, Util.LogType.LOG_TYPE_DEBUG)
             Throw New Exception("DBConfig: GetAreaList " & ex.Message)
         Finally
-            rs.Close()
+            If Not rs Is Nothing Then rs.Close()
             If Not rs Is Nothing Then rs = Nothing
             If Not command Is Nothing Then command.Dispose()
             If Not sConn Is Nothing Then sConn.Close()
@@ -485,7 +485,7 @@ Public Class DBConfig
             Util.Log("GetRouterById Exception --> " & ex.Message, Util.LogType.LOG_TYPE_DEBUG)
             Throw New Exception("DBConfig: GetRouterById " & ex.Message)
         Finally
-            rs.Close()
+            If Not rs Is Nothing Then rs.Close()
             If Not rs Is Nothing Then rs = Nothing
             If Not command Is Nothing Then command.Dispose()
             If Not sConn Is Nothing Then sConn.Close()
@@ -542,7 +542,7 @@ Public Class DBConfig
             Util.Log("GetRouterById Exception --> " & ex.Message, Util.LogType.LOG_TYPE_DEBUG)
             Throw New Exception("DBConfig: GetRouterById " & ex.Message)
         Finally
-            rs.Close()
+            If Not rs Is Nothing Then rs.Close()
             If Not rs Is Nothing Then rs = Nothing
             If Not command Is Nothing Then command.Dispose()
             If Not sConn Is Nothing Then sConn.Close()
@@ -620,7 +620,7 @@ Public Class DBConfig
             Util.Log("GetRouterList " & ex.Message, Util.LogType.LOG_TYPE_DEBUG)
             Throw New Exception("DBConfig: GetRouterList " & ex.Message)
         Finally
-            rs.Close()
+            If Not rs Is Nothing Then rs.Close()
             If Not rs Is Nothing Then rs = Nothing
             If Not command Is Nothing Then command.Dispose()
             If Not sConn Is Nothing Then sConn.Close()
@@ -646,22 +646,26 @@ Public Class DBConfig
             command.CommandText = DBTABLE_CODES
             Util.Log("CreateTables " & DBTABLE_CODES, Util.LogType.LOG_TYPE_DEBUG)
             command.ExecuteNonQuery()
+            command.Dispose()
 
             command = New SQLiteCommand(sConn)
             command.CommandText = DBTABLE_AREAS
             Util.Log("CreateTables " & DBTABLE_AREAS, Util.LogType.LOG_TYPE_DEBUG)
             command.ExecuteNonQuery()
+            command.Dispose()
 
             command = New SQLiteCommand(sConn)
             command.CommandText = DBTABLE_ZONES
             Util.Log("CreateTables " & DBTABLE_ZONES, Util.LogType.LOG_TYPE_DEBUG)
             command.ExecuteNonQuery()
+            command.Dispose()
 
 
             command = New SQLiteCommand(sConn)
             Util.Log("CreateTables " & IDX_ZONES, Util.LogType.LOG_TYPE_DEBUG)
             command.CommandText = IDX_ZONES
             command.ExecuteNonQuery()
+            command.Dispose()
 
 
             command = New SQLiteCommand(sConn)

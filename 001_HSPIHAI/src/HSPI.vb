@@ -782,8 +782,8 @@ Public Class HSPI
             a = act.ActObj
             ' The area and command parts are appended independently, so a half-configured action
             ' reads "Set <area>" or " to <command>". The area device is looked up in
-            ' colChildDevices under "area" & AreaId.
-            If a.AreaId > 0 Then
+            ' colChildDevices under "area" & AreaId; an area with no device is left out.
+            If a.AreaId > 0 AndAlso colChildDevices.ContainsKey("area" & a.AreaId) Then
                 strDeviceName = "area" & a.AreaId
                 Dim oDev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(colChildDevices(strDeviceName))
                 stb.Append("Set " & oDev.Location(hs))

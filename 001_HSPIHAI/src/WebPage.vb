@@ -173,7 +173,7 @@ Public Class WebPage
             html.Append("$('#DeleteThis').click(function() {" & vbCrLf)
             html.Append("var theData='';" & vbCrLf)
 
-            html.Append("returnTrue = False" & vbCrLf)
+            html.Append("returnTrue = false" & vbCrLf)
 
             html.Append("theData = theData+'&id='+this.id+'&DeleteThis=Submit';" & vbCrLf)
 
@@ -354,6 +354,8 @@ Public Class WebPage
                 Else
                     stb.Append("<td class='tablecell'>" & z.name & "</td>")
                 End If
+            Else
+                stb.Append("<td class='tablecell'>" & z.name & "</td>")
             End If
 
             stb.Append("<td class='tablecell'>" & z.area & "</td>")
