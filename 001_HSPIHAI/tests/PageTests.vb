@@ -80,7 +80,8 @@ Public Class PageTests
 
     <Fact>
     Public Sub TheLogDatabaseOfItsNameKeepsItsRowsAndIsReachedAgain()
-        Dim root As String = "server=127.0.0.1;port=3306;uid=root;pwd=" & Environment.GetEnvironmentVariable("HAI_TEST_MYSQL_ROOT") & ";pooling=false"
+        Dim rootPassword As String = Environment.GetEnvironmentVariable("HAI_TEST_MYSQL_ROOT")
+        Dim root As String = "server=127.0.0.1;port=3306;uid=root;pwd=" & rootPassword & ";pooling=false"
         Using conn As New MySqlConnection(root)
             conn.Open()
             Call New MySqlCommand("DROP USER IF EXISTS 'hai_log'@'127.0.0.1'; DROP DATABASE IF EXISTS hai_log;", conn).ExecuteNonQuery()
@@ -95,7 +96,7 @@ Public Class PageTests
                     End Function
 
         ' A database name other than hai, and an account that may only add rows.
-        Dim db As New HSPI_HAI.DBUtil("hai_log", "127.0.0.1", "3306", "hai_log", "pw1", Environment.GetEnvironmentVariable("HAI_TEST_MYSQL_ROOT"))
+        Dim db As New HSPI_HAI.DBUtil("hai_log", "127.0.0.1", "3306", "hai_log", "pw1", rootPassword)
         Assert.True(db.gConnected)
         db.DBLog(1, "first")
         Assert.Equal(1L, count("first"))
@@ -121,7 +122,7 @@ Public Class PageTests
         db.Close()
 
         ' With the account's password changed in the settings, root sets it anew and the rows stay.
-        db = New HSPI_HAI.DBUtil("hai_log", "127.0.0.1", "3306", "hai_log", "pw2", Environment.GetEnvironmentVariable("HAI_TEST_MYSQL_ROOT"))
+        db = New HSPI_HAI.DBUtil("hai_log", "127.0.0.1", "3306", "hai_log", "pw2", rootPassword)
         Assert.True(db.gConnected)
         Assert.Equal(1L, count("first"))
         db.Close()
