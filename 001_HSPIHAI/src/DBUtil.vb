@@ -16,7 +16,6 @@ Public Class DBUtil
     Dim gDbUser As String
     Dim gDbPass As String
     Dim gDbRoot As String
-    Dim _dATABASE As String
 
     ''' <summary>
     ''' Runs as one multi-statement command and keeps an existing database, its EventLog rows and

@@ -6,7 +6,6 @@ Imports System.Data
 Imports System.Collections.Specialized
 Imports HomeSeerAPI
 Imports Scheduler.clsJQuery
-Imports HAI.Controller
 
 Public Class HSPI
     Inherits HSCF.Communication.ScsServices.Service.ScsService

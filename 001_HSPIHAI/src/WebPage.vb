@@ -141,8 +141,6 @@ Public Class WebPage
     End Function
 
     Public Function GetPagePlugin(ByVal pageName As String, ByVal user As String, ByVal userRights As Integer, ByVal queryString As String) As String
-        Dim t1, t2 As Integer
-
         Dim stb As New StringBuilder
         Dim html As New StringBuilder
 
@@ -386,7 +384,6 @@ Public Class WebPage
 
     Function BuildAreasDiv() As String
         Dim stb As New StringBuilder
-        Dim ps As String
         stb.Append(clsPageBuilder.DivStart("divArea", ""))
         stb.Append("<table width='950px'><tr><td valign='top' align='left' width='70%'>")
         stb.Append("<table width='100%'>")
@@ -404,7 +401,6 @@ Public Class WebPage
 
     Function BuildCodesDiv() As String
         Dim stb As New StringBuilder
-        Dim ps As String
         stb.Append(clsPageBuilder.DivStart("divCode", ""))
         stb.Append("<table width='950px'><tr><td valign='top' align='left' width='70%'>")
         stb.Append("<table width='100%'>")
@@ -422,7 +418,6 @@ Public Class WebPage
 
     Function BuildConfigDiv() As String
         Dim stb As New StringBuilder
-        Dim ps As String
         stb.Append(clsPageBuilder.DivStart("divConfig", ""))
 
         stb.Append("<table width='950px'><tr><td valign='top' align='left' width='70%'>")
@@ -625,7 +620,6 @@ Public Class WebPage
 
     Function BuildClientAlertsDiv() As String
         Dim stb As New StringBuilder
-        Dim ps As String
         stb.Append(clsPageBuilder.DivStart("divClientAlerts", ""))
         stb.Append("<table width='950px'>")
         stb.Append("<tr><td align='left'>")
@@ -667,7 +661,6 @@ Public Class WebPage
 
 
     Function BuildEditInterfacesDiv() As String
-        Dim ps As String
         Dim stb As New StringBuilder
 
         Dim interfaceName As String = ""
