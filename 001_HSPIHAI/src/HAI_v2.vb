@@ -27,12 +27,12 @@ Partial Public Class HAI_v2
     ''' <summary>
     ''' Raised with the area number, area name and area mode text.
     ''' </summary>
-    Public Event GotAreaSecurityStatusChange(ByVal i1 As Integer, ByVal s1 As String, ByVal s2 As String)
-    Public Event GotZoneStatusChange(ByVal i1 As Integer)
+    Public Event GotAreaSecurityStatusChange(ByVal areaNum As Integer, ByVal areaName As String, ByVal areaMode As String)
+    Public Event GotZoneStatusChange(ByVal zoneNum As Integer)
     ''' <summary>
     ''' Raised with the model text and the version text of the controller.
     ''' </summary>
-    Public Event GotControllerInfo(ByVal s1 As String, ByVal s2 As String)
+    Public Event GotControllerInfo(ByVal modelText As String, ByVal versionText As String)
 
     Public Event gotLog(ByVal m As String)
 

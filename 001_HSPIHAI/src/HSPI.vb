@@ -459,9 +459,9 @@ Public Class HSPI
     Public Sub displayLog(ByVal s1 As String)
     End Sub
 
-    Public Sub displayControllerInfo(ByVal s1 As String, ByVal s2 As String)
+    Public Sub displayControllerInfo(ByVal modelText As String, ByVal versionText As String)
         ' The two controller info parts are joined with a space on the parent device.
-        Util.updateParentDeviceRef(gparentDeviceRef, s1 & " " & s2, True)
+        Util.updateParentDeviceRef(gparentDeviceRef, modelText & " " & versionText, True)
     End Sub
 
     'Returns the HTML configuration page for a given HAI device in HomeSeer
@@ -837,7 +837,7 @@ Public Class HSPI
         acz = Nothing
         err = ""
         Dim HAIactionNumber As Integer = -1
-        Dim zoneNumber As Integer = -1
+        Dim areaNumber As Integer = -1
         Dim DRIFTItemIncr As Integer
         Try
 
@@ -872,13 +872,13 @@ Public Class HSPI
                     Case Is = "AreaCommandList"
                         ' The area list and the command list both write SubTANumber, so it ends up
                         ' holding whichever of the two came later in the post. HAIactionNumber and
-                        ' zoneNumber keep the two values apart; a list missing from the post
+                        ' areaNumber keep the two values apart; a list missing from the post
                         ' leaves its variable at -1.
                         mr.TrigActInfo.SubTANumber = Convert.ToInt32(Val(sValue.Trim))
                         HAIactionNumber = Convert.ToInt32(Val(sValue.Trim))
                     Case Is = "AreaActionList"
                         mr.TrigActInfo.SubTANumber = Convert.ToInt32(Val(sValue.Trim))
-                        zoneNumber = Convert.ToInt32(Val(sValue.Trim))
+                        areaNumber = Convert.ToInt32(Val(sValue.Trim))
                 End Select
 
 
@@ -919,9 +919,9 @@ Public Class HSPI
                 End Try
                 ' Only a posted list replaces its value, so a post of one list keeps the other's
                 ' stored value.
-                If zoneNumber >= 0 Then
+                If areaNumber >= 0 Then
                     ac.SetTo = Classes.AreaAction.eSetTo.AreaSet
-                    ac.AreaId = zoneNumber
+                    ac.AreaId = areaNumber
                 End If
                 If HAIactionNumber >= 0 Then
                     ac.SetTo = Classes.AreaAction.eSetTo.CommandSet

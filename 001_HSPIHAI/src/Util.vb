@@ -419,7 +419,7 @@ Module Util
     ''' </summary>
     Friend Sub Find_Create_Devices()
 
-        Dim ZNumber As Integer
+        Dim childDeviceRef As Integer
         Dim chDevices As New List(Of DeviceClass)
         Dim devicesNotFound As Boolean = False
         Dim devicesFound As Boolean = False
@@ -466,10 +466,8 @@ Module Util
 
             devicesNotFound = True
         Else ' If we found the root device then lets see if the children are there...
-            Dim zones As String = childDevices
-            Dim startIndex As Integer = 0
-            Dim Y As String() = zones.Split(",")
-            For i = 0 To Y.Length - 1
+            Dim childDeviceNames As String() = childDevices.Split(",")
+            For i = 0 To childDeviceNames.Length - 1
                 devicesFound = False
                 Dim x As Integer() = dev.AssociatedDevices(hs)
                 For k As Integer = 0 To dev.AssociatedDevices_Count(hs) - 1
@@ -481,19 +479,19 @@ Module Util
                     End If
 
                     dtiComp = d.DeviceType_Get(hs)
-                    ZNumber = d.Ref(hs)
+                    childDeviceRef = d.Ref(hs)
 
-                    If dtiComp.Device_SubType_Description = Y(i) Then
+                    If dtiComp.Device_SubType_Description = childDeviceNames(i) Then
                         devicesFound = True
                         Exit For
                     End If
 nextDev:
                 Next
                 If devicesFound = False Then 'Did not find device in the current list! Override was successful...
-                    Log("----> Child device [" & Y(i) & "]  missing.  Adding back to parent device...", LogType.LOG_TYPE_DEBUG)
-                    colChildDevices.Add(Y(i), CreateChildDevice(Y(i), dev.Ref(hs), "HAI"))
+                    Log("----> Child device [" & childDeviceNames(i) & "]  missing.  Adding back to parent device...", LogType.LOG_TYPE_DEBUG)
+                    colChildDevices.Add(childDeviceNames(i), CreateChildDevice(childDeviceNames(i), dev.Ref(hs), "HAI"))
                 Else
-                    colChildDevices.Add(Y(i), ZNumber)
+                    colChildDevices.Add(childDeviceNames(i), childDeviceRef)
                 End If
             Next
         End If
@@ -508,13 +506,13 @@ nextDev:
         Dim mDevice As Integer
         For i = 0 To colZones.Count - 1
             Dim zone As Classes.Zone = colZones.GetByIndex(i)
-            Dim devRef As Integer = zone.zoneId
+            Dim zoneId As Integer = zone.zoneId
             mDevice = DeviceExists(gparentDeviceRef, zone.name)
             If mDevice < 0 Then mDevice = CreateChildDevice(zone, gparentDeviceRef, "HAI")
             zone.hsDeviceRef = mDevice
             zone.hsParentRef = gparentDeviceRef
-            colZones.Remove(devRef)
-            colZones.Add(devRef, zone)
+            colZones.Remove(zoneId)
+            colZones.Add(zoneId, zone)
             hs.SetDeviceString(mDevice, zone.statusText, True)
             hs.SetDeviceLastChange(mDevice, Now)
         Next
