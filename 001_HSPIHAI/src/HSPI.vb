@@ -555,22 +555,22 @@ Public Class HSPI
             hs.SetDeviceString(ctr.Ref, objHAI.GetAlarmCommandText(CInt(ctr.ControlValue)), True)
 
             Select Case CInt(ctr.ControlValue)
-                Case 4
+                Case Enums.eHAI_ALARM_COMMAND.AWAY
                     ' The area number is the last character of the device name, so "Area 3"
                     ' targets area 3. Only areas 1 to 9 can be addressed this way, and a name not
                     ' ending in a digit makes CInt throw.
                     Call objHAI.ArmAway(CInt(Right(oDev.Name(hs), 1)))
-                Case 1
+                Case Enums.eHAI_ALARM_COMMAND.DISARM
                     Call objHAI.Disarm(CInt(Right(oDev.Name(hs), 1)))
-                Case 2
+                Case Enums.eHAI_ALARM_COMMAND.DAY
                     Call objHAI.ArmDay(CInt(Right(oDev.Name(hs), 1)))
-                Case 6
+                Case Enums.eHAI_ALARM_COMMAND.DAYINSTANT
                     Call objHAI.ArmDayInstant(CInt(Right(oDev.Name(hs), 1)))
-                Case 3
+                Case Enums.eHAI_ALARM_COMMAND.NIGHT
                     Call objHAI.ArmNight(CInt(Right(oDev.Name(hs), 1)))
-                Case 7
+                Case Enums.eHAI_ALARM_COMMAND.NIGHTDELAYED
                     Call objHAI.ArmNightDelayed(CInt(Right(oDev.Name(hs), 1)))
-                Case 5
+                Case Enums.eHAI_ALARM_COMMAND.VACATION
                     Call objHAI.ArmVacation(CInt(Right(oDev.Name(hs), 1)))
             End Select
 

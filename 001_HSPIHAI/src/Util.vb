@@ -186,7 +186,7 @@ Module Util
                         'When we use 3 Status is the new status that we want and the LastStatus is, well...lastStatus
                         'Since we already have the trigger from the TM queue we know what we want, so we can just check the zone
                         'objects status versus the trigger status to see if we have a FIRE!!
-                        If objZoneTrigger.ZoneStatus = 1 Then
+                        If objZoneTrigger.ZoneStatus = HSPI.Enums.eZoneTrigger.BECOMES Then
                             objZone = colZones(objZoneTrigger.ZoneId)
                             If objZone Is Nothing Then Continue For
                             If objZone.zoneChanged = False Then Continue For
@@ -203,7 +203,7 @@ Module Util
                                 End SyncLock
                             End If
                         End If
-                        If objZoneTrigger.ZoneStatus = 3 Then
+                        If objZoneTrigger.ZoneStatus = HSPI.Enums.eZoneTrigger.CHANGEFROMTO Then
                             objZone = colZones(objZoneTrigger.ZoneId)
                             If objZone Is Nothing Then Continue For
                             If objZone.zoneChanged = False Then Continue For
