@@ -380,7 +380,7 @@ Module Util
 
     Friend Function findParentDeviceRef() As Integer
         Dim dev As DeviceClass
-        Dim andx As PlugExtraData.clsPlugExtraData = Nothing
+        Dim extraData As PlugExtraData.clsPlugExtraData = Nothing
         Dim devicesFound As Boolean = False
         Dim DevEnum As clsDeviceEnumeration
         Dim mDevice As Integer = -1
@@ -394,9 +394,9 @@ Module Util
             If dev Is Nothing Then Continue Do
             If dev.Interface(Nothing) Is Nothing = False Then
                 If dev.Interface(Nothing).Trim() = IFACE_NAME Then
-                    andx = dev.PlugExtraData_Get(hs)
-                    If andx Is Nothing = False Then
-                        If andx.GetNamed("plugin") = IFACE_NAME Then
+                    extraData = dev.PlugExtraData_Get(hs)
+                    If extraData Is Nothing = False Then
+                        If extraData.GetNamed("plugin") = IFACE_NAME Then
                             mDevice = dev.Ref(hs)
                             Exit Do
                         End If
@@ -423,7 +423,7 @@ Module Util
         Dim chDevices As New List(Of DeviceClass)
         Dim devicesNotFound As Boolean = False
         Dim devicesFound As Boolean = False
-        Dim andx As PlugExtraData.clsPlugExtraData = Nothing
+        Dim extraData As PlugExtraData.clsPlugExtraData = Nothing
         Dim dtiComp As New DeviceTypeInfo_m.DeviceTypeInfo()
         Dim dev As DeviceClass
         colChildDevices = New SortedList
@@ -440,9 +440,9 @@ Module Util
             If dev Is Nothing Then Continue Do
             If dev.Interface(Nothing) Is Nothing = False Then
                 If dev.Interface(Nothing).Trim() = IFACE_NAME Then
-                    andx = dev.PlugExtraData_Get(hs)
-                    If andx Is Nothing = False Then
-                        If andx.GetNamed("plugin") = IFACE_NAME Then
+                    extraData = dev.PlugExtraData_Get(hs)
+                    If extraData Is Nothing = False Then
+                        If extraData.GetNamed("plugin") = IFACE_NAME Then
                             devicesFound = True
                             devicesNotFound = False ' Don't need both, but easier to understand the code if set here too.
                             Exit Do ' Don't really want to exit here as I want to check every device, but HS is hogging the plugExtraData such that only the first item set can be retrieved.... So only the first child device is retrieved. 
@@ -547,7 +547,7 @@ nextDev:
         Dim dtiComp As New DeviceTypeInfo_m.DeviceTypeInfo
         Dim dp As DeviceClass
         Dim pDev As DeviceClass
-        Dim Gi As String = hs.GetINISetting("config", "imageFileLocation", "images/HAI/", INIFILE)
+        Dim imageLocation As String = hs.GetINISetting("config", "imageFileLocation", "images/HAI/", INIFILE)
 
         Dim lstImages As New List(Of String)
         Dim createdDeviceRef As Integer
@@ -582,17 +582,17 @@ nextDev:
             DVGP_dc = New VSVGPairs.VGPair
             DVGP_dc.PairType = VSVGPairs.VSVGPairType.SingleValue
             DVGP_dc.Set_Value = 0
-            DVGP_dc.Graphic = Gi & "doorOpen_64.png"
+            DVGP_dc.Graphic = imageLocation & "doorOpen_64.png"
             hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_dc)
 
             DVGP_dc = New VSVGPairs.VGPair
             DVGP_dc.PairType = VSVGPairs.VSVGPairType.SingleValue
             DVGP_dc.Set_Value = 1
-            DVGP_dc.Graphic = Gi & "doorClosed_64.png"
+            DVGP_dc.Graphic = imageLocation & "doorClosed_64.png"
             hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_dc)
 
-            dp.Image(hs) = Gi & "hai.jpg"
-            dp.ImageLarge(hs) = Gi & "hai.jpg"
+            dp.Image(hs) = imageLocation & "hai.jpg"
+            dp.ImageLarge(hs) = imageLocation & "hai.jpg"
 
             dp.MISC_Set(hs, Enums.dvMISC.NO_LOG)
             dp.MISC_Set(hs, Enums.dvMISC.PLUGIN_BUTTONS)
@@ -628,7 +628,7 @@ nextDev:
         Dim dtiComp As New DeviceTypeInfo_m.DeviceTypeInfo
         Dim dp As DeviceClass
         Dim pDev As DeviceClass
-        Dim Gi As String = hs.GetINISetting("config", "imageFileLocation", "images/HAI/", INIFILE)
+        Dim imageLocation As String = hs.GetINISetting("config", "imageFileLocation", "images/HAI/", INIFILE)
 
         Dim lstImages As New List(Of String)
         Dim ctrlPair As VSVGPairs.VSPair
@@ -674,49 +674,49 @@ nextDev:
                     DVGP_alarm = New VSVGPairs.VGPair
                     DVGP_alarm.PairType = VSVGPairs.VSVGPairType.SingleValue
                     DVGP_alarm.Set_Value = 0
-                    DVGP_alarm.Graphic = Gi & "alarmPlain_64.png"
+                    DVGP_alarm.Graphic = imageLocation & "alarmPlain_64.png"
                     hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_alarm)
 
                     DVGP_alarm = New VSVGPairs.VGPair
                     DVGP_alarm.PairType = VSVGPairs.VSVGPairType.SingleValue
                     DVGP_alarm.Set_Value = 1
-                    DVGP_alarm.Graphic = Gi & "alarmDisarmed_64.png"
+                    DVGP_alarm.Graphic = imageLocation & "alarmDisarmed_64.png"
                     hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_alarm)
 
                     DVGP_alarm = New VSVGPairs.VGPair
                     DVGP_alarm.PairType = VSVGPairs.VSVGPairType.SingleValue
                     DVGP_alarm.Set_Value = 2
-                    DVGP_alarm.Graphic = Gi & "alarmArmed_64.png"
+                    DVGP_alarm.Graphic = imageLocation & "alarmArmed_64.png"
                     hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_alarm)
 
                     DVGP_alarm = New VSVGPairs.VGPair
                     DVGP_alarm.PairType = VSVGPairs.VSVGPairType.SingleValue
                     DVGP_alarm.Set_Value = 3
-                    DVGP_alarm.Graphic = Gi & "alarmArmed_64.png"
+                    DVGP_alarm.Graphic = imageLocation & "alarmArmed_64.png"
                     hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_alarm)
 
                     DVGP_alarm = New VSVGPairs.VGPair
                     DVGP_alarm.PairType = VSVGPairs.VSVGPairType.SingleValue
                     DVGP_alarm.Set_Value = 4
-                    DVGP_alarm.Graphic = Gi & "alarmArmed_64.png"
+                    DVGP_alarm.Graphic = imageLocation & "alarmArmed_64.png"
                     hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_alarm)
 
                     DVGP_alarm = New VSVGPairs.VGPair
                     DVGP_alarm.PairType = VSVGPairs.VSVGPairType.SingleValue
                     DVGP_alarm.Set_Value = 5
-                    DVGP_alarm.Graphic = Gi & "alarmArmed_64.png"
+                    DVGP_alarm.Graphic = imageLocation & "alarmArmed_64.png"
                     hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_alarm)
 
                     DVGP_alarm = New VSVGPairs.VGPair
                     DVGP_alarm.PairType = VSVGPairs.VSVGPairType.SingleValue
                     DVGP_alarm.Set_Value = 6
-                    DVGP_alarm.Graphic = Gi & "alarmArmed_64.png"
+                    DVGP_alarm.Graphic = imageLocation & "alarmArmed_64.png"
                     hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_alarm)
 
                     DVGP_alarm = New VSVGPairs.VGPair
                     DVGP_alarm.PairType = VSVGPairs.VSVGPairType.SingleValue
                     DVGP_alarm.Set_Value = 7
-                    DVGP_alarm.Graphic = Gi & "alarmArmed_64.png"
+                    DVGP_alarm.Graphic = imageLocation & "alarmArmed_64.png"
                     hs.DeviceVGP_AddPair(createdDeviceRef, DVGP_alarm)
 
 
@@ -742,8 +742,8 @@ nextDev:
             'You must use this routine to change the image associated with an interface device
 
 
-            dp.Image(hs) = Gi & "hai.jpg"
-            dp.ImageLarge(hs) = Gi & "hai.jpg"
+            dp.Image(hs) = imageLocation & "hai.jpg"
+            dp.ImageLarge(hs) = imageLocation & "hai.jpg"
             'address, name, interface and instance should not be changed once set
             'device type info cannot be changed using this method (use dp.DeviceTypeSet())
             'Misc flags can be ORed into the dp to indicate certain basic conditions
@@ -783,8 +783,8 @@ nextDev:
         Dim addData(1) As String
         Dim dtiComp As New DeviceTypeInfo_m.DeviceTypeInfo
         Dim pDev As DeviceClass
-        Dim Gi As String = hs.GetINISetting("config", "imageFileLocation", "images/HAI/", INIFILE)
-        Dim andx As PlugExtraData.clsPlugExtraData = Nothing
+        Dim imageLocation As String = hs.GetINISetting("config", "imageFileLocation", "images/HAI/", INIFILE)
+        Dim extraData As PlugExtraData.clsPlugExtraData = Nothing
         Try
 
             'hs.NewDeviceRef creates a new device with the specified name in the HS database
@@ -803,9 +803,9 @@ nextDev:
             'HS run.
             pDev.Code(hs) = hs.GetNextVirtualCode
             ' Setup the plugext data
-            andx = New PlugExtraData.clsPlugExtraData
-            andx.AddNamed("plugin", IFACE_NAME)
-            pDev.PlugExtraData_Set(hs) = andx
+            extraData = New PlugExtraData.clsPlugExtraData
+            extraData.AddNamed("plugin", IFACE_NAME)
+            pDev.PlugExtraData_Set(hs) = extraData
 
             ' Adds a line to the DIsplay y in HOmeSeer. By convention the first line is the 
             ' name of the interface(plugin) and the version
@@ -826,8 +826,8 @@ nextDev:
             pDev.Location2(hs) = "HAI"
 
 
-            pDev.Image(hs) = Gi & "hai.jpg"
-            pDev.ImageLarge(hs) = Gi & "hai.jpg"
+            pDev.Image(hs) = imageLocation & "hai.jpg"
+            pDev.ImageLarge(hs) = imageLocation & "hai.jpg"
             'address, name, interface and instance should not be changed once set
             'device type info cannot be changed using this method (use dp.DeviceTypeSet())
             'Misc flags can be ORed into the dp to indicate certain basic conditions
@@ -845,7 +845,7 @@ nextDev:
             DVGP_dc = New VSVGPairs.VGPair
             DVGP_dc.PairType = VSVGPairs.VSVGPairType.SingleValue
             DVGP_dc.Set_Value = 0
-            DVGP_dc.Graphic = Gi & "alarmPlain_64.png"
+            DVGP_dc.Graphic = imageLocation & "alarmPlain_64.png"
             hs.DeviceVGP_AddPair(CreateParentDevice, DVGP_dc)
 
         Catch ex As Exception
