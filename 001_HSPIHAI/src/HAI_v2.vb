@@ -765,11 +765,9 @@ Partial Public Class HAI_v2
                     RaiseEvent GotControllerInfo(HAC.GetModelText(), HAC.GetVersionText())
                     Return
                 End If
-                HAC.Connection.Disconnect()
-            Else
-                'Perform error checking.
-                HAC.Connection.Disconnect()
             End If
+            'Perform error checking.
+            HAC.Connection.Disconnect()
         Else
             If ((B.Length > 3) AndAlso (B(2) = enuOmniLink2MessageType.SystemInformation)) Then
                 Dim SI As New clsOL2MsgSystemInformation(HAC.Connection, B)
@@ -780,11 +778,9 @@ Partial Public Class HAI_v2
                     RaiseEvent GotControllerInfo(HAC.GetModelText(), HAC.GetVersionText())
                     Return
                 End If
-                HAC.Connection.Disconnect()
-            Else
-                'Perform error checking.
-                HAC.Connection.Disconnect()
             End If
+            'Perform error checking.
+            HAC.Connection.Disconnect()
         End If
 
         RaiseEvent GotControllerInfo(HAC.GetModelText(), HAC.GetVersionText())
